@@ -54,7 +54,6 @@ typedef struct {
     int xact;                   /* a reply is owed */
     int delay;                  /* polls before the reply is there */
     BLEPFrameCallback handler;  /* who gets the reply once it is there */
-    int32_t rxtype;
     uint32_t rxlen;
     unsigned char rx[320];      /* the reply, followed by a zero byte */
 } Session;
@@ -153,7 +152,6 @@ static void owe(Session *sess, int delay, BLEPFrameCallback handler)
     sess->xact = 1;
     sess->delay = delay;
     sess->handler = handler;
-    sess->rxtype = FRAME_RESP;
     sess->rx[sess->rxlen] = 0;
 }
 
@@ -163,7 +161,7 @@ static void deliver(Session *sess)
     BLEPFrameCallback handler = sess->handler;
     sess->handler = NULL;
     sess->xact = 0;
-    handler(sess, BLEP_OK, sess->rxtype, sess->rx, sess->rxlen);
+    handler(sess, BLEP_OK, FRAME_RESP, sess->rx, sess->rxlen);
 }
 
 /* The device's answer to one PPS message: byte 0 the tag, address little-endian
@@ -262,7 +260,7 @@ int32_t BLEP_GetFrame(void *sessid, int32_t xferdirec, int32_t *frametype,
         sess->delay--;
         return BLEP_PENDING;
     }
-    if (frametype) *frametype = sess->rxtype;
+    if (frametype) *frametype = FRAME_RESP;
     if (buffer) *buffer = sess->rx;
     if (buffsize) *buffsize = sess->rxlen;
     sess->xact = 0;

@@ -27,23 +27,18 @@ Public Class BlepTestTests
         Using proc As Process = Process.Start(info)
             AddHandler proc.OutputDataReceived, Sub(sender, e)
                                                     If e.Data Is Nothing Then done.Set() : Return
-                                                    SyncLock output
-                                                        output.AppendLine(e.Data)
-                                                    End SyncLock
+                                                    output.AppendLine(e.Data)
                                                     If e.Data.StartsWith("Sequence 1 completed OK") Then done.Set()
                                                 End Sub
             AddHandler proc.ErrorDataReceived, Sub(sender, e)
-                                                   If e.Data Is Nothing Then Return
-                                                   SyncLock errors
-                                                       errors.AppendLine(e.Data)
-                                                   End SyncLock
+                                                   If e.Data IsNot Nothing Then errors.AppendLine(e.Data)
                                                End Sub
             proc.BeginOutputReadLine()
             proc.BeginErrorReadLine()
             Dim result As RunResult
             result.Finished = done.Wait(TimeSpan.FromSeconds(60))
             If Not proc.HasExited Then proc.Kill(True)
-            proc.WaitForExit()
+            proc.WaitForExit()  'also waits for the last output events
             result.ExitCode = proc.ExitCode
             result.Output = output.ToString()
             result.Errors = errors.ToString()
