@@ -287,6 +287,9 @@ Module BlepTest
     End Sub
     Dim AT_command As String = ""
     Dim AT_response As String = ""
+    ' The library keeps the handler of a Pending command and calls it later, so the delegate it
+    ' is given must live on in a field; a temporary one could be collected before that call.
+    Dim AT_DoneCallback As BLEPFrameCallback = AddressOf AT_DoneFunc
 
     Public Sub PPS_DoneFunc(ByVal sessid As IntPtr, ByVal errcode As BLEPErr, _
        ByVal frametype As BLEPFrameType, ByVal content As IntPtr, _
@@ -314,11 +317,12 @@ Module BlepTest
         ' this same handler chains the reply into PPS_response, and the transaction stays active
         ' until that reply arrives.
         If frametype = BLEPFrameType.CmdApp Then
-            BLEP_GetFrame(sessid, BLEPFrameDirec.Rx, NULL, NULL, NULL, AddressOf PPS_DoneFunc)
+            BLEP_GetFrame(sessid, BLEPFrameDirec.Rx, NULL, NULL, NULL, PPS_DoneCallback)
         End If
     End Sub
     Dim PPS_response() As Byte
     Dim PPS_respmsgtype As Byte
+    Dim PPS_DoneCallback As BLEPFrameCallback = AddressOf PPS_DoneFunc  'kept alive, as AT_DoneCallback
 
     ''' <summary>
     ''' Polls every 10 ms until the session reports NoXact. Pending keeps waiting, and any other
@@ -390,7 +394,7 @@ Module BlepTest
             Console.WriteLine("----- Testing other AT commands:")
             AT_command = "AT_PAIR," & bdaddr & ATEOS
             result = BLEP_ExecATCmd(SessID, AT_command, BLEPATCmdScope.Slave, _
-                AddressOf AT_DoneFunc)
+                AT_DoneCallback)
             ' Slave-scope commands complete asynchronously, so Pending is the only accepted
             ' return.
             If result <> BLEPErr.Pending Then die(result)
@@ -437,7 +441,7 @@ Module BlepTest
             cmdbuf = buf0
             ' cmdbuf(0) is passed ByRef, so the DLL receives the address of the first element and
             ' reads cmdsize bytes from there.
-            result = BLEP_SendCmd(SessID, cmdbuf(0), cmdbuf.Length, AddressOf PPS_DoneFunc)
+            result = BLEP_SendCmd(SessID, cmdbuf(0), cmdbuf.Length, PPS_DoneCallback)
             If result <> BLEPErr.OK AndAlso result <> BLEPErr.Pending Then die(result)
             WaitForResponse()
             If PPS_respmsgtype <> &H5A Then die(BLEPErr.Fatal, _
@@ -461,7 +465,7 @@ Module BlepTest
         buf1(131) = checksum(0)
         buf1(132) = checksum(1)
         cmdbuf = buf1
-        result = BLEP_SendCmd(SessID, cmdbuf(0), cmdbuf.Length, AddressOf PPS_DoneFunc)
+        result = BLEP_SendCmd(SessID, cmdbuf(0), cmdbuf.Length, PPS_DoneCallback)
         If result <> BLEPErr.OK AndAlso result <> BLEPErr.Pending Then die(result)
         WaitForResponse()
         If PPS_respmsgtype <> &H5A Then die(BLEPErr.Fatal, _
@@ -473,7 +477,7 @@ Module BlepTest
         buf2(1) = 0 'addr LSB
         buf2(2) = 0 'addr MSB
         cmdbuf = buf2
-        result = BLEP_SendCmd(SessID, cmdbuf(0), cmdbuf.Length, AddressOf PPS_DoneFunc)
+        result = BLEP_SendCmd(SessID, cmdbuf(0), cmdbuf.Length, PPS_DoneCallback)
         If result <> BLEPErr.OK AndAlso result <> BLEPErr.Pending Then die(result)
         WaitForResponse()
         If PPS_respmsgtype <> &H5A Then die(BLEPErr.Fatal, _
@@ -492,7 +496,7 @@ Module BlepTest
         Dim buf3(1) As Byte
         buf3(0) = &HFF  'PPS message tag
         cmdbuf = buf3
-        result = BLEP_SendCmd(SessID, cmdbuf(0), cmdbuf.Length, AddressOf PPS_DoneFunc)
+        result = BLEP_SendCmd(SessID, cmdbuf(0), cmdbuf.Length, PPS_DoneCallback)
         If result <> BLEPErr.OK AndAlso result <> BLEPErr.Pending Then die(result)
         WaitForResponse()
         If PPS_respmsgtype <> &HA5 Then die(BLEPErr.Fatal, _
@@ -510,7 +514,7 @@ Module BlepTest
             Console.WriteLine("--- Sequence {0}:", Count)
             buf4(0) = &H91  'PPS message tag -- pps_are_you_there,&H91,0 in C
             cmdbuf = buf4
-            result = BLEP_SendCmd(SessID, cmdbuf(0), CUInt(1), AddressOf PPS_DoneFunc)
+            result = BLEP_SendCmd(SessID, cmdbuf(0), CUInt(1), PPS_DoneCallback)
             If result <> BLEPErr.OK AndAlso result <> BLEPErr.Pending Then die(result)
             WaitForResponse()
             If PPS_respmsgtype <> &H5A Then die(BLEPErr.Fatal, _
@@ -527,7 +531,7 @@ Module BlepTest
             buf4(260) = checksum(1)
             cmdbuf = buf4
             ' 261 = 3 header bytes + 256 data bytes + 2 checksum bytes at 259..260.
-            result = BLEP_SendCmd(SessID, cmdbuf(0), CUInt(261), AddressOf PPS_DoneFunc)
+            result = BLEP_SendCmd(SessID, cmdbuf(0), CUInt(261), PPS_DoneCallback)
             If result <> BLEPErr.OK AndAlso result <> BLEPErr.Pending Then die(result)
             WaitForResponse()
             If PPS_respmsgtype <> &H5A Then die(BLEPErr.Fatal, _
@@ -537,7 +541,7 @@ Module BlepTest
             buf4(1) = 0 'addr LSB
             buf4(2) = 0 'addr MSB
             cmdbuf = buf4
-            result = BLEP_SendCmd(SessID, cmdbuf(0), CUInt(3), AddressOf PPS_DoneFunc)
+            result = BLEP_SendCmd(SessID, cmdbuf(0), CUInt(3), PPS_DoneCallback)
             If result <> BLEPErr.OK AndAlso result <> BLEPErr.Pending Then die(result)
             WaitForResponse()
             If PPS_respmsgtype <> &H5A Then die(BLEPErr.Fatal, _
