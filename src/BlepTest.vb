@@ -377,7 +377,7 @@ Module BlepTest
         AT_command = "ATSN?" & ATEOS
         ' The Master-scope AT command is expected to finish inside this call. No wait follows, and
         ' the next line demands NoXact at once.
-        result = BLEP_ExecATCmd(SessID, AT_command, BLEPATCmdScope.Master, AddressOf AT_DoneFunc)
+        result = BLEP_ExecATCmd(SessID, AT_command, BLEPATCmdScope.Master, AT_DoneCallback)
         If result <> BLEPErr.OK Then die(result)
         result = BLEP_SessXactActive(SessID)
         If result <> BLEPErr.NoXact Then die(result)
