@@ -437,14 +437,14 @@ Module BlepTest
         For paircycle As Integer = 1 To 2
             Console.WriteLine("----- Testing PPS message AreYouThere:")
             Dim buf0(0) As Byte
-            buf0(0) = &H91  'PPS message tag -- pps_are_you_there,&H91,0 in C
+            buf0(0) = PPSMsgType.AreYouThere  'PPS message tag -- pps_are_you_there,&H91,0 in C
             cmdbuf = buf0
             ' cmdbuf(0) is passed ByRef, so the DLL receives the address of the first element and
             ' reads cmdsize bytes from there.
             result = BLEP_SendCmd(SessID, cmdbuf(0), cmdbuf.Length, PPS_DoneCallback)
             If result <> BLEPErr.OK AndAlso result <> BLEPErr.Pending Then die(result)
             WaitForResponse()
-            If PPS_respmsgtype <> &H5A Then die(BLEPErr.Fatal, _
+            If PPS_respmsgtype <> PPSMsgType.ACK Then die(BLEPErr.Fatal, _
                String.Format("Expecting ACK response, not 0x{0:X}", PPS_respmsgtype))
         Next paircycle
 
@@ -452,7 +452,7 @@ Module BlepTest
         ' Layout, 133 bytes: tag, address LSB, address MSB, 128 data bytes at 3..130, checksum at
         ' 131..132. The checksum covers only the data bytes.
         Dim buf1(132) As Byte
-        buf1(0) = &HB5  'PPS message tag -- pps_write_eeprom,&HB5,0 in C
+        buf1(0) = PPSMsgType.WriteEEPROM128  'PPS message tag -- pps_write_eeprom,&HB5,0 in C
         buf1(1) = 0 'addr LSB
         buf1(2) = 0 'addr MSB
         ' Data byte k is &HFF - k, running from &HFF down to &H80. The readback check below
@@ -468,19 +468,19 @@ Module BlepTest
         result = BLEP_SendCmd(SessID, cmdbuf(0), cmdbuf.Length, PPS_DoneCallback)
         If result <> BLEPErr.OK AndAlso result <> BLEPErr.Pending Then die(result)
         WaitForResponse()
-        If PPS_respmsgtype <> &H5A Then die(BLEPErr.Fatal, _
+        If PPS_respmsgtype <> PPSMsgType.ACK Then die(BLEPErr.Fatal, _
            String.Format("Expecting ACK response, not 0x{0:X}", PPS_respmsgtype))
 
         Console.WriteLine("----- Testing PPS message ReadEEPROM128:")
         Dim buf2(2) As Byte
-        buf2(0) = &HB4  'PPS message tag -- pps_read_eeprom,&HB4,0 in C
+        buf2(0) = PPSMsgType.ReadEEPROM128  'PPS message tag -- pps_read_eeprom,&HB4,0 in C
         buf2(1) = 0 'addr LSB
         buf2(2) = 0 'addr MSB
         cmdbuf = buf2
         result = BLEP_SendCmd(SessID, cmdbuf(0), cmdbuf.Length, PPS_DoneCallback)
         If result <> BLEPErr.OK AndAlso result <> BLEPErr.Pending Then die(result)
         WaitForResponse()
-        If PPS_respmsgtype <> &H5A Then die(BLEPErr.Fatal, _
+        If PPS_respmsgtype <> PPSMsgType.ACK Then die(BLEPErr.Fatal, _
            String.Format("Expecting ACK response, not 0x{0:X}", PPS_respmsgtype))
         For bytoffs As Integer = 0 To 127
             ' The reply must carry at least 129 bytes (tag plus 128 data). A shorter reply makes
@@ -499,7 +499,7 @@ Module BlepTest
         result = BLEP_SendCmd(SessID, cmdbuf(0), cmdbuf.Length, PPS_DoneCallback)
         If result <> BLEPErr.OK AndAlso result <> BLEPErr.Pending Then die(result)
         WaitForResponse()
-        If PPS_respmsgtype <> &HA5 Then die(BLEPErr.Fatal, _
+        If PPS_respmsgtype <> PPSMsgType.NACK Then die(BLEPErr.Fatal, _
            String.Format("Expecting NACK response, not 0x{0:X}", PPS_respmsgtype))
 
         Console.WriteLine("----- Testing repeated PPS message sequence AreYouReady/WriteEEPROM256/ReadEEPROM256:")
@@ -512,15 +512,15 @@ Module BlepTest
         Do
             Count += 1
             Console.WriteLine("--- Sequence {0}:", Count)
-            buf4(0) = &H91  'PPS message tag -- pps_are_you_there,&H91,0 in C
+            buf4(0) = PPSMsgType.AreYouThere  'PPS message tag -- pps_are_you_there,&H91,0 in C
             cmdbuf = buf4
             result = BLEP_SendCmd(SessID, cmdbuf(0), CUInt(1), PPS_DoneCallback)
             If result <> BLEPErr.OK AndAlso result <> BLEPErr.Pending Then die(result)
             WaitForResponse()
-            If PPS_respmsgtype <> &H5A Then die(BLEPErr.Fatal, _
+            If PPS_respmsgtype <> PPSMsgType.ACK Then die(BLEPErr.Fatal, _
                String.Format("Expecting ACK response, not 0x{0:X}", PPS_respmsgtype))
 
-            buf4(0) = &HB9  'PPS message tag -- pps_write_eeprom,&HB9,0 in C
+            buf4(0) = PPSMsgType.WriteEEPROM256  'PPS message tag -- pps_write_eeprom,&HB9,0 in C
             buf4(1) = 0 'addr LSB
             buf4(2) = 0 'addr MSB
             For bytoffs As Integer = 0 To &HFF
@@ -534,17 +534,17 @@ Module BlepTest
             result = BLEP_SendCmd(SessID, cmdbuf(0), CUInt(261), PPS_DoneCallback)
             If result <> BLEPErr.OK AndAlso result <> BLEPErr.Pending Then die(result)
             WaitForResponse()
-            If PPS_respmsgtype <> &H5A Then die(BLEPErr.Fatal, _
+            If PPS_respmsgtype <> PPSMsgType.ACK Then die(BLEPErr.Fatal, _
                String.Format("Expecting ACK response, not 0x{0:X}", PPS_respmsgtype))
 
-            buf4(0) = &HB8  'PPS message tag -- pps_read_eeprom,&HB8,0 in C
+            buf4(0) = PPSMsgType.ReadEEPROM256  'PPS message tag -- pps_read_eeprom,&HB8,0 in C
             buf4(1) = 0 'addr LSB
             buf4(2) = 0 'addr MSB
             cmdbuf = buf4
             result = BLEP_SendCmd(SessID, cmdbuf(0), CUInt(3), PPS_DoneCallback)
             If result <> BLEPErr.OK AndAlso result <> BLEPErr.Pending Then die(result)
             WaitForResponse()
-            If PPS_respmsgtype <> &H5A Then die(BLEPErr.Fatal, _
+            If PPS_respmsgtype <> PPSMsgType.ACK Then die(BLEPErr.Fatal, _
                String.Format("Expecting ACK response, not 0x{0:X}", PPS_respmsgtype))
             For bytoffs As Integer = 0 To &HFF
                 ' The reply must carry at least 257 bytes (tag plus 256 data).
