@@ -11,7 +11,7 @@ Module BlepTest
 ' to DLLs built with other compiler conventions/platforms.
 
     Public Const TEST_AT_COMMANDS As Boolean = False
-    Public NULL As IntPtr = CType(0, IntPtr)
+    Public NULL As IntPtr = IntPtr.Zero
     Public TIMEOUT_TX As UInt32 = 2000
     Public TIMEOUT_RX As UInt32 = 5000
     Const BLEPAPI_DLL As String = "blepapi.dll"
@@ -251,7 +251,7 @@ Module BlepTest
     Private Function val2(ByVal val As Integer) As Byte()
         Dim res(2) As Byte
         res(0) = CByte(val Mod 256L)    'LSB
-        res(1) = CByte((val >> (8 * 1)) Mod 256L)   'MSB
+        res(1) = CByte((val >> 8) Mod 256L)   'MSB
         Return res
     End Function
 
@@ -264,7 +264,7 @@ Module BlepTest
        ByVal len As Integer) As Byte()
         Dim sum As Integer = 0
         For idx As Integer = offs To offs + len - 1
-            sum += arr(idx) Mod 256L
+            sum += arr(idx)
         Next idx
         Return val2(sum Mod 65536L)  'return 2 LSBytes
     End Function
@@ -460,8 +460,7 @@ Module BlepTest
         For bytoffs As Integer = 0 To 127
             buf1(3 + bytoffs) = &HFF - bytoffs
         Next bytoffs
-        Dim checksum(2) As Byte
-        checksum = checksum2(buf1, 3, &H80)
+        Dim checksum() As Byte = checksum2(buf1, 3, &H80)
         buf1(131) = checksum(0)
         buf1(132) = checksum(1)
         cmdbuf = buf1
@@ -514,7 +513,7 @@ Module BlepTest
             Console.WriteLine("--- Sequence {0}:", Count)
             buf4(0) = PPSMsgType.AreYouThere  'PPS message tag -- pps_are_you_there,&H91,0 in C
             cmdbuf = buf4
-            result = BLEP_SendCmd(SessID, cmdbuf(0), CUInt(1), PPS_DoneCallback)
+            result = BLEP_SendCmd(SessID, cmdbuf(0), 1, PPS_DoneCallback)
             If result <> BLEPErr.OK AndAlso result <> BLEPErr.Pending Then die(result)
             WaitForResponse()
             If PPS_respmsgtype <> PPSMsgType.ACK Then die(BLEPErr.Fatal, _
@@ -531,7 +530,7 @@ Module BlepTest
             buf4(260) = checksum(1)
             cmdbuf = buf4
             ' 261 = 3 header bytes + 256 data bytes + 2 checksum bytes at 259..260.
-            result = BLEP_SendCmd(SessID, cmdbuf(0), CUInt(261), PPS_DoneCallback)
+            result = BLEP_SendCmd(SessID, cmdbuf(0), 261, PPS_DoneCallback)
             If result <> BLEPErr.OK AndAlso result <> BLEPErr.Pending Then die(result)
             WaitForResponse()
             If PPS_respmsgtype <> PPSMsgType.ACK Then die(BLEPErr.Fatal, _
@@ -541,7 +540,7 @@ Module BlepTest
             buf4(1) = 0 'addr LSB
             buf4(2) = 0 'addr MSB
             cmdbuf = buf4
-            result = BLEP_SendCmd(SessID, cmdbuf(0), CUInt(3), PPS_DoneCallback)
+            result = BLEP_SendCmd(SessID, cmdbuf(0), 3, PPS_DoneCallback)
             If result <> BLEPErr.OK AndAlso result <> BLEPErr.Pending Then die(result)
             WaitForResponse()
             If PPS_respmsgtype <> PPSMsgType.ACK Then die(BLEPErr.Fatal, _
