@@ -201,7 +201,7 @@ Module BlepTest
         Dim msg As String = "TEST FAILURE: "
         If Len(diag) > 0 Then msg &= diag & ": "
         ' Codes below UPPER (the general and specific codes, 0 to 14) print in decimal, and
-        ' library codes print in hex. For example, Timeout prints "#14" and Busy prints "0x1002".
+        ' library codes print in hex. For example, Timeout prints "#14" and Busy prints "0x00001002".
         ' The inner Format only chooses the pattern for the outer one.
         msg &= String.Format(String.Format("API error #{0}", _
             If(apierr < BLEPErr.UPPER, "{0:d}", "0x{0:X}")), apierr)
